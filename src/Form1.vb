@@ -13,7 +13,17 @@ Public Class Form1
 
     Private Sub BackgroundWorker1_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
         Timer1.Stop()
+        ObtieneProductos()
+        ObtieneIngresos()
+        IngresoExportacion(1)
+        IngresoExportacion(2)
+        ObtienePedidoCliente()
+        ExportaSurtidoPedidoCliente(51)
+        ReportaCambioCalidad()
         AjustesInventario(9)
+        AjustesInventario(10)
+        AjustesInventario(17)
+        AjustesInventario(8)
     End Sub
 
     Private Sub BackgroundWorker1_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorker1.RunWorkerCompleted
@@ -436,7 +446,6 @@ Public Class Form1
                             For Each rowDetalle As DataRow In lotblDocumentoIngresoExportacion.Tables(0).Rows
 
                                 'Para registrar el pedimento, si existe
-                                If Not IsNothing(rowDetalle("Pedimento")) Then
 
                                     Dim lsParte1 As String = ""
                                     Dim lsParte2 As String = ""
@@ -456,8 +465,6 @@ Public Class Form1
                                         lsPedimento1 = lsParte1 & "  " & lsParte2 & "  " & lsParte3 & "  " & lsParte4
 
                                     End If
-
-                                End If
 
                                 Dim lsPedimento As String = lsPedimento1 & ";" & lsPedimento2 & ";;;"
                                 Dim lsLoteProveedor As String = rowDetalle("LoteProveedor") & ";;N/U;" & CInt(rowDetalle("Cantidad"))
@@ -1104,16 +1111,16 @@ Public Class Form1
 
                             If ValidaProductoLotes(lsIDProducto) Then
 
-                                If lotblCambioEstadoCalidadExportacion.Tables(0).Rows(x).IsNull("LoteFabricante") = False Then
+                                If lotblCambioEstadoCalidadExportacion.Tables(0).Rows(x).IsNull("LoteProveedor") = False Then
 
                                     Dim lsFechaDocumento As String = ""
                                     Dim lsPedimento As String = ObtienePedimentoAjuste(lsIDDocumentoIngreso, lsFechaDocumento)
 
-                                    Dim lbExiste As Boolean = ValidaExistencia(lsCodigoEmpresa, lsSucursalEmpresaSale.Sucursal, lotblCambioEstadoCalidadExportacion.Tables(0).Rows(x)("LoteFabricante").ToString, lsIDProducto, lsSucursalEmpresaSale.Almacen)
+                                    Dim lbExiste As Boolean = ValidaExistencia(lsCodigoEmpresa, lsSucursalEmpresaSale.Sucursal, lotblCambioEstadoCalidadExportacion.Tables(0).Rows(x)("LoteProveedor").ToString, lsIDProducto, lsSucursalEmpresaSale.Almacen)
 
                                     If lbExiste = True Then
 
-                                        lsLote = lotblCambioEstadoCalidadExportacion.Tables(0).Rows(x)("LoteFabricante").ToString & ";" & lonCantidad & ";N/U;" & lonCantidad
+                                        lsLote = lotblCambioEstadoCalidadExportacion.Tables(0).Rows(x)("LoteProveedor").ToString & ";" & lonCantidad & ";N/U;" & lonCantidad
 
                                         lsHayPedimento = 1
 
@@ -1121,13 +1128,13 @@ Public Class Form1
 
                                         If SignoMovimiento = "+" Then
 
-                                            lsLote = lotblCambioEstadoCalidadExportacion.Tables(0).Rows(x)("LoteFabricante").ToString & ";;N/U;" & lonCantidad & ";" & lsEndate & ";" & lsEndate & ";00/00/00;" & lsPedimento & ";" & lsFechaDocumento & ";;;;DISPO;;;;;"
+                                            lsLote = lotblCambioEstadoCalidadExportacion.Tables(0).Rows(x)("LoteProveedor").ToString & ";;N/U;" & lonCantidad & ";" & lsEndate & ";" & lsEndate & ";00/00/00;" & lsPedimento & ";" & lsFechaDocumento & ";;;;DISPO;;;;;"
 
                                             lsHayPedimento = 0
 
                                         Else
 
-                                            lsLote = lotblCambioEstadoCalidadExportacion.Tables(0).Rows(x)("LoteFabricante").ToString & ";" & lonCantidad & ";N/U;" & lonCantidad
+                                            lsLote = lotblCambioEstadoCalidadExportacion.Tables(0).Rows(x)("LoteProveedor").ToString & ";" & lonCantidad & ";N/U;" & lonCantidad
 
                                             lsHayPedimento = 1
 
@@ -1228,7 +1235,7 @@ Public Class Form1
                                                         Dim lsResultado As String = lotblAjusteMBA.Tables(0).Rows(0)("Resultado_Respuesta").ToString
                                                         SignoMovimiento = "+"
 
-                                                        If lotblCambioEstadoCalidadExportacion.Tables(0).Rows(x).IsNull("LoteFabricante") = False Then
+                                                        If lotblCambioEstadoCalidadExportacion.Tables(0).Rows(x).IsNull("LoteProveedor") = False Then
 
                                                             Dim lsFechaDocumento As String = ""
                                                             Dim lsPedimento As String = ObtienePedimentoAjuste(lsIDDocumentoIngreso, lsFechaDocumento)
@@ -1297,7 +1304,7 @@ Public Class Form1
 
                                                         GuardaConsecutivo(lonFolio, lsIDDocumentoMovimientoInterno)
 
-                                                        Msg("ReportaCambioCalidad", False, "MBA ha aceptado el cambio de calidad del conjunto " & lsIDConjunto & ": " & lotblAjusteMBA.Tables(0).Rows(0)("TEXTO5_x").ToString)
+                                                        Msg("ReportaCambioCalidad", True, "MBA ha aceptado el cambio de calidad del conjunto " & lsIDConjunto & ": " & lotblAjusteMBA.Tables(0).Rows(0)("TEXTO5_x").ToString)
 
                                                     Else
 
@@ -1466,14 +1473,14 @@ Public Class Form1
                             Dim lsMotivos() As String = lsMotivo.Split("-")
                             Dim lsDetallesTextoX As String = ""
 
-                            If ValidaProductoLotes(lonIDCompania) Then
+                            If ValidaProductoLotes(lsIDProducto) Then
 
                                 If lotblTransConjunto.Tables(0).Rows(x).IsNull("LoteProveedor") = False Then
 
                                     Dim lsFechaDocumento As String = ""
                                     Dim lsPedimento As String = ObtienePedimentoAjuste(lsIDDocumentoIngreso, lsFechaDocumento)
 
-                                    Dim lbExiste As Boolean = ValidaExistencia(lsEmpresa, loSucursal.Sucursal, lotblTransConjunto.Tables(0).Rows(x)("LoteFabricante").ToString, lsIDProducto, loSucursal.Almacen)
+                                    Dim lbExiste As Boolean = ValidaExistencia(lsEmpresa, loSucursal.Sucursal, lotblTransConjunto.Tables(0).Rows(x)("LoteProveedor").ToString, lsIDProducto, loSucursal.Almacen)
 
                                     If lbExiste = True Then
 
@@ -1553,7 +1560,7 @@ Public Class Form1
 
                                 loDB_SQL.afectar(lsSQL)
 
-                                Msg("AjustesInventario", False, "AjusteInventario: " & lsIDConjunto)
+                                Msg("AjustesInventario", True, "AjusteInventario: " & lsIDConjunto)
 
                                 GuardaConsecutivo(lonFolio, lsIDDoctoMovtoInterno)
 
