@@ -10,9 +10,9 @@ Public Module BaseSqlite
             File.Delete(archivo & lsExtension)
         Next
 
-        Conexion = New SqliteConnection("Data Source=" & archivo & ";Version=3")
+        Conexion = New SqliteConnection("Data Source=" & archivo & ";Version=3;Journal Mode=WAL")
         Conexion.Open()
-        Ejecuta("PRAGMA journal_mode=WAL; PRAGMA busy_timeout=5000;")
+        Ejecuta("PRAGMA busy_timeout=5000")
 
         For Each lsScript As String In Directory.GetFiles(carpetaEsquemas, "*.sql")
             Ejecuta(Regex.Replace(File.ReadAllText(lsScript), "identity\s*\(\s*1\s*,\s*1\s*\)", "", RegexOptions.IgnoreCase))
