@@ -56,7 +56,7 @@ Public Module ApiImportacion
     Private Function Rechazo(token As String, clave As String, nombreClave As String, sqlExiste As String, ParamArray valores() As Object) As String
         If token <> lsToken Then Return TokenInvalido
         If String.IsNullOrEmpty(clave) Then Return "Falta " & nombreClave
-        If BaseSqlite.Existe(sqlExiste, valores) Then Return nombreClave & " " & clave & " ya existe"
+        If BaseSqlite.Valor(sqlExiste, valores) IsNot Nothing Then Return nombreClave & " " & clave & " ya existe"
         Return Nothing
     End Function
 

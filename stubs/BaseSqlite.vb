@@ -10,13 +10,18 @@ Public Module BaseSqlite
             File.Delete(archivo & lsExtension)
         Next
 
-        Conexion = New SqliteConnection("Data Source=" & archivo & ";Version=3;Journal Mode=WAL")
-        Conexion.Open()
-        Ejecuta("PRAGMA busy_timeout=5000")
+        Abre(archivo)
 
         For Each lsScript As String In Directory.GetFiles(carpetaEsquemas, "*.sql")
             Ejecuta(Regex.Replace(File.ReadAllText(lsScript), "identity\s*\(\s*1\s*,\s*1\s*\)", "", RegexOptions.IgnoreCase))
         Next
+    End Sub
+
+    ''' <summary>Opens the file in WAL mode, so that another process (the tests) may open it too.</summary>
+    Public Sub Abre(archivo As String)
+        Conexion = New SqliteConnection("Data Source=" & archivo & ";Version=3;Journal Mode=WAL")
+        Conexion.Open()
+        Ejecuta("PRAGMA busy_timeout=5000")
     End Sub
 
     Private Function Comando(sql As String, valores() As Object) As SqliteCommand
@@ -35,10 +40,11 @@ Public Module BaseSqlite
         End SyncLock
     End Function
 
-    Public Function Existe(sql As String, ParamArray valores() As Object) As Boolean
+    ''' <summary>First column of the first row, or Nothing.</summary>
+    Public Function Valor(sql As String, ParamArray valores() As Object) As Object
         SyncLock Candado
             Using loComando As SqliteCommand = Comando(sql, valores)
-                Return loComando.ExecuteScalar() IsNot Nothing
+                Return loComando.ExecuteScalar()
             End Using
         End SyncLock
     End Function

@@ -6,39 +6,23 @@
 ''' </summary>
 Public Module Datos
 
-    Private ReadOnly loConexion As SqliteConnection = Abre()
+    Private ReadOnly lbAbierta As Boolean = Abre()
 
-    Private Function Abre() As SqliteConnection
-        Dim loNueva As New SqliteConnection("Data Source=" & Environment.GetEnvironmentVariable("TORLATOR_DB") & ";Version=3;Journal Mode=WAL")
-        loNueva.Open()
-        ' Busy wait, and the quality states D (PRI/01) and C (CUA/02) of product division 1
-        Using loComando As New SqliteCommand("PRAGMA busy_timeout=5000; Insert Into ConversionCalidadMBA Values (101, 101, 'TELTATOR', 'D', 1, 'PRI', '01'), " &
-                                             "(101, 101, 'TELTATOR', 'C', 1, 'CUA', '02')", loNueva)
-            loComando.ExecuteNonQuery()
-        End Using
-        Return loNueva
-    End Function
-
-    Private Function Comando(sql As String, valores() As Object) As SqliteCommand
-        Dim loComando As New SqliteCommand(sql, loConexion)
-        For lonI As Integer = 0 To valores.Length - 1
-            loComando.Parameters.AddWithValue("@p" & lonI, If(valores(lonI), DBNull.Value))
-        Next
-        Return loComando
+    Private Function Abre() As Boolean
+        Stubs.BaseSqlite.Abre(Environment.GetEnvironmentVariable("TORLATOR_DB"))
+        ' The quality states D (PRI/01) and C (CUA/02) of product division 1
+        Stubs.BaseSqlite.Ejecuta("Insert Into ConversionCalidadMBA Values (101, 101, 'TELTATOR', 'D', 1, 'PRI', '01'), (101, 101, 'TELTATOR', 'C', 1, 'CUA', '02')")
+        Return True
     End Function
 
     ''' <summary>Runs sql with @p0, @p1... and gives the rows it changed.</summary>
     Public Function Ejecuta(sql As String, ParamArray valores() As Object) As Integer
-        Using loComando As SqliteCommand = Comando(sql, valores)
-            Return loComando.ExecuteNonQuery()
-        End Using
+        Return Stubs.BaseSqlite.Ejecuta(sql, valores)
     End Function
 
     ''' <summary>First column of the first row, or Nothing.</summary>
     Public Function Valor(sql As String, ParamArray valores() As Object) As Object
-        Using loComando As SqliteCommand = Comando(sql, valores)
-            Return loComando.ExecuteScalar()
-        End Using
+        Return Stubs.BaseSqlite.Valor(sql, valores)
     End Function
 
     ''' <summary>A pending SIST_API row from the ERP; gives its LONGINT_1.</summary>

@@ -1,9 +1,8 @@
 #!/usr/bin/env bash
-# Builds src/, stubs/ and tests/, starts the stand-ins on a fresh data file, runs the tests with xunit's
+# Builds tests/ (and with it src/ and stubs/), starts the stand-ins on a fresh data file, runs the tests with xunit's
 # console runner under mono and Xvfb, stops the stand-ins and exits with the tests' status.
 set -euo pipefail
 cd "$(dirname "$0")/.."
-dotnet build stubs/TORLATOR.Stubs.vbproj -nologo -v q
 dotnet build tests/TORLATOR.Tests.vbproj -nologo -v q
 TORLATOR_DB="$(mktemp -d)/torlator.db"
 . stubs/inicia.sh
