@@ -60,7 +60,7 @@ Public Class db_Class
     Public Sub Seleccionar(sql As String, ByRef valor As Object)
         Dim loDato As Object = ObtieneDato(sql)
 
-        If Not Err AndAlso loDato IsNot Nothing AndAlso Not IsDBNull(loDato) Then
+        If loDato IsNot Nothing AndAlso Not IsDBNull(loDato) Then
             valor = loDato
         End If
     End Sub

@@ -175,18 +175,20 @@ Public Module ServidorTds
             loTipos(lonC) = If(Regex.IsMatch(loDeclarados(lonC), "int", RegexOptions.IgnoreCase), TipoEntero,
                             If(Regex.IsMatch(loDeclarados(lonC), "float|real|double|decimal|numeric", RegexOptions.IgnoreCase), TipoFlotante,
                             If(loDeclarados(lonC) = "", CByte(0), TipoTexto)))
-            For Each loFila As Object() In loFilas
-                If IsDBNull(loFila(lonC)) OrElse loDeclarados(lonC) <> "" Then Continue For
-                Dim lonTipo As Byte = If(TypeOf loFila(lonC) Is Double OrElse TypeOf loFila(lonC) Is Single OrElse TypeOf loFila(lonC) Is Decimal, TipoFlotante,
-                                      If(TypeOf loFila(lonC) Is String OrElse TypeOf loFila(lonC) Is Date OrElse TypeOf loFila(lonC) Is Byte(), TipoTexto, TipoEntero))
-                If loTipos(lonC) = 0 OrElse loTipos(lonC) = lonTipo Then
-                    loTipos(lonC) = lonTipo
-                ElseIf loTipos(lonC) <> TipoTexto AndAlso lonTipo <> TipoTexto Then
-                    loTipos(lonC) = TipoFlotante
-                Else
-                    loTipos(lonC) = TipoTexto
-                End If
-            Next
+            If loDeclarados(lonC) = "" Then
+                For Each loFila As Object() In loFilas
+                    If IsDBNull(loFila(lonC)) Then Continue For
+                    Dim lonTipo As Byte = If(TypeOf loFila(lonC) Is Double OrElse TypeOf loFila(lonC) Is Single OrElse TypeOf loFila(lonC) Is Decimal, TipoFlotante,
+                                          If(TypeOf loFila(lonC) Is String OrElse TypeOf loFila(lonC) Is Date OrElse TypeOf loFila(lonC) Is Byte(), TipoTexto, TipoEntero))
+                    If loTipos(lonC) = 0 OrElse loTipos(lonC) = lonTipo Then
+                        loTipos(lonC) = lonTipo
+                    ElseIf loTipos(lonC) <> TipoTexto AndAlso lonTipo <> TipoTexto Then
+                        loTipos(lonC) = TipoFlotante
+                    Else
+                        loTipos(lonC) = TipoTexto
+                    End If
+                Next
+            End If
             If loTipos(lonC) = 0 Then loTipos(lonC) = TipoTexto
 
             w.Write(0)
