@@ -1766,9 +1766,9 @@ Public Class Form1
         Try
 
             lsSQL = "Insert Into " & My.Settings.dbInterfazName & "..InterfazMBA (Fecha, LONGINT_1, Proceso, IDDocumento, IDEstadoInterfaz)VALUES(GetDate(), "
-            lsSQL &= LONGINT_1 & ",'" & Proceso & "','" & IDDocumento & "',2)"
+            lsSQL &= "@p0, @p1, @p2, 2)"
 
-            loDB_SQL.afectar(lsSQL)
+            loDB_SQL.afectar(lsSQL, LONGINT_1, Proceso, IDDocumento)
 
         Catch ex As Exception
 

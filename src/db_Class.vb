@@ -17,11 +17,16 @@ Public Class db_Class
         lsCadenaConexion = CadenaConexion
     End Sub
 
-    Private Function Comando(sql As String, loConexion As SqlConnection) As SqlCommand
+    ''' <summary>valores van como @p0, @p1...</summary>
+    Private Function Comando(sql As String, loConexion As SqlConnection, ParamArray valores() As Object) As SqlCommand
         Err = False
         ErrString = Nothing
         loConexion.Open()
-        Return New SqlCommand(sql, loConexion)
+        Dim loComando As New SqlCommand(sql, loConexion)
+        For lonI As Integer = 0 To valores.Length - 1
+            loComando.Parameters.AddWithValue("@p" & lonI, valores(lonI))
+        Next
+        Return loComando
     End Function
 
     Private Sub Falla(ex As Exception)
@@ -46,10 +51,10 @@ Public Class db_Class
         Return loDataSet
     End Function
 
-    Public Sub afectar(sql As String)
+    Public Sub afectar(sql As String, ParamArray valores() As Object)
         Try
             Using loConexion As New SqlConnection(lsCadenaConexion)
-                Comando(sql, loConexion).ExecuteNonQuery()
+                Comando(sql, loConexion, valores).ExecuteNonQuery()
             End Using
         Catch ex As Exception
             Falla(ex)

@@ -1,6 +1,6 @@
 ' Stand-in for SQL Server's network side: a TDS listener on 127.0.0.1 that answers Mono's SqlClient
-' (pre-login, login, SQL batches) and runs each batch, rewritten by TraductorSql, on the SQLite file
-' of BaseSqlite. Each statement goes back as a result set, a row count or an error.
+' (pre-login, login, SQL batches, sp_executesql with parameters) and runs each batch, rewritten by
+' TraductorSql, on the SQLite file of BaseSqlite. Each statement goes back as a result set, a row count or an error.
 Public Module ServidorTds
 
     Private ReadOnly loPrelogin() As Byte = {&H0, &H0, &H1A, &H0, &H6, &H1, &H0, &H20, &H0, &H1, &H2, &H0, &H21, &H0, &H1,
@@ -41,7 +41,9 @@ Public Module ServidorTds
                             lonTamano = BitConverter.ToInt32(loMensaje, 8)
                         Case &H1
                             Dim lonEncabezados As Integer = BitConverter.ToInt32(loMensaje, 0)
-                            Envia(loFlujo, lonTamano, EjecutaLote(Encoding.Unicode.GetString(loMensaje, lonEncabezados, loMensaje.Length - lonEncabezados)))
+                            Envia(loFlujo, lonTamano, EjecutaLote(Encoding.Unicode.GetString(loMensaje, lonEncabezados, loMensaje.Length - lonEncabezados), New Dictionary(Of String, Object)))
+                        Case &H3
+                            Envia(loFlujo, lonTamano, EjecutaRpc(loMensaje))
                     End Select
                 Loop
             Catch ex As IOException
@@ -106,12 +108,64 @@ Public Module ServidorTds
             BVarchar(w, lsServidor)
             w.Write(New Byte() {&HF, 0, 7, &HD0})
             CambioEntorno(w, 4, CStr(BitConverter.ToInt32(loLogin, 8)), "4096")
+            ' SQL collation (type 7, B_VARBYTE new and old): SqlClient writes it before each string parameter
+            w.Write(CByte(&HE3))
+            w.Write(CUShort(8))
+            w.Write(New Byte() {7, 5, 9, 4, &HD0, 0, &H34, 0})
             Hecho(w, 0, 0, 0)
             Return loMemoria.ToArray()
         End Using
     End Function
 
-    Private Function EjecutaLote(lsLote As String) As Byte()
+    ''' <summary>An RPC request (sp_executesql as SqlClient sends a command with parameters): its first parameter
+    ''' is the batch, its second the declarations, the rest the values, which go to SQLite under their names.
+    ''' Only the types that TORLATOR sends are read: NVARCHAR (not MAX) and INTN.</summary>
+    Private Function EjecutaRpc(loRpc() As Byte) As Byte()
+        Dim lonPos As Integer = BitConverter.ToInt32(loRpc, 0)
+        Dim lsLote As String = Nothing
+        Dim loParametros As New Dictionary(Of String, Object)
+        Dim lonParametro As Integer = 0
+
+        Try
+            Dim lonNombre As Integer = BitConverter.ToUInt16(loRpc, lonPos)
+            lonPos += If(lonNombre = &HFFFF, 4, 2 + lonNombre * 2) + 2
+            While lonPos < loRpc.Length
+                Dim lsNombre As String = Encoding.Unicode.GetString(loRpc, lonPos + 1, loRpc(lonPos) * 2)
+                lonPos += 1 + loRpc(lonPos) * 2 + 1
+                Dim loValor As Object
+                Select Case loRpc(lonPos)
+                    Case TipoTexto
+                        If BitConverter.ToUInt16(loRpc, lonPos + 1) = &HFFFF Then Throw New NotSupportedException("NVARCHAR(MAX)")
+                        Dim lonLargo As Integer = BitConverter.ToUInt16(loRpc, lonPos + 8)
+                        lonPos += 10
+                        If lonLargo = &HFFFF Then
+                            loValor = DBNull.Value
+                        Else
+                            loValor = Encoding.Unicode.GetString(loRpc, lonPos, lonLargo)
+                            lonPos += lonLargo
+                        End If
+                    Case TipoEntero
+                        Dim lonLargo As Integer = loRpc(lonPos + 2)
+                        lonPos += 3
+                        loValor = If(lonLargo = 0, DBNull.Value, If(lonLargo = 8, BitConverter.ToInt64(loRpc, lonPos), CLng(BitConverter.ToInt32(loRpc, lonPos))))
+                        lonPos += lonLargo
+                    Case Else
+                        Throw New NotSupportedException("parameter type 0x" & Hex(loRpc(lonPos)))
+                End Select
+                If lonParametro = 0 Then lsLote = loValor Else If lonParametro > 1 Then loParametros(lsNombre) = loValor
+                lonParametro += 1
+            End While
+        Catch ex As Exception
+            Using loMemoria As New MemoryStream, w As New BinaryWriter(loMemoria)
+                EscribeError(w, "RPC: " & ex.Message)
+                Return loMemoria.ToArray()
+            End Using
+        End Try
+
+        Return EjecutaLote(lsLote, loParametros)
+    End Function
+
+    Private Function EjecutaLote(lsLote As String, loParametros As Dictionary(Of String, Object)) As Byte()
         Dim loSentencias As List(Of String) = TraductorSql.Traduce(lsLote)
 
         Using loMemoria As New MemoryStream, w As New BinaryWriter(loMemoria)
@@ -122,6 +176,9 @@ Public Module ServidorTds
                 Try
                     SyncLock BaseSqlite.Candado
                         Using loComando As New SqliteCommand(loSentencias(lonI), BaseSqlite.Conexion)
+                            For Each loParametro In loParametros
+                                If Regex.IsMatch(loSentencias(lonI), loParametro.Key & "\b") Then loComando.Parameters.AddWithValue(loParametro.Key, loParametro.Value)
+                            Next
                             If Regex.IsMatch(loSentencias(lonI), "^Select\b", RegexOptions.IgnoreCase) Then
                                 Hecho(w, &H10 Or lonMas, &HC1, EscribeResultado(w, loComando))
                             Else
@@ -130,17 +187,7 @@ Public Module ServidorTds
                         End Using
                     End SyncLock
                 Catch ex As Exception
-                    Dim lsMensaje As String = ex.Message
-                    w.Write(CByte(&HAA))
-                    w.Write(CUShort(4 + 1 + 1 + 2 + lsMensaje.Length * 2 + 1 + 2 * 8 + 1 + 4))
-                    w.Write(50000)
-                    w.Write(New Byte() {1, 16})
-                    w.Write(CUShort(lsMensaje.Length))
-                    w.Write(Encoding.Unicode.GetBytes(lsMensaje))
-                    BVarchar(w, "TORLATOR")
-                    BVarchar(w, "")
-                    w.Write(1)
-                    Hecho(w, 2, &HC1, 0)
+                    EscribeError(w, ex.Message)
                     Exit For
                 End Try
             Next
@@ -148,6 +195,20 @@ Public Module ServidorTds
             Return loMemoria.ToArray()
         End Using
     End Function
+
+    ''' <summary>An ERROR token (class 16) and the DONE that ends the batch with it.</summary>
+    Private Sub EscribeError(w As BinaryWriter, lsMensaje As String)
+        w.Write(CByte(&HAA))
+        w.Write(CUShort(4 + 1 + 1 + 2 + lsMensaje.Length * 2 + 1 + 2 * 8 + 1 + 4))
+        w.Write(50000)
+        w.Write(New Byte() {1, 16})
+        w.Write(CUShort(lsMensaje.Length))
+        w.Write(Encoding.Unicode.GetBytes(lsMensaje))
+        BVarchar(w, "TORLATOR")
+        BVarchar(w, "")
+        w.Write(1)
+        Hecho(w, 2, &HC1, 0)
+    End Sub
 
     ''' <summary>COLMETADATA and ROW tokens of a Select; each column is INTN(8), FLTN(8) or NVARCHAR after its
     ''' declared type, or after its values where it has none (an expression).</summary>

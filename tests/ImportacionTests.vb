@@ -35,21 +35,21 @@ Public Class ImportacionTests
 
     <Fact>
     Public Sub ObtieneIngresos_ImportaElDocumento_YElRepetidoQuedaEn3ConRegistro()
-        Dim lsTexto2 As String = "PROV1|ING1|x|x|x|ALM1"
+        Dim lsTexto2 As String = "PROV1|ING'1|x|x|x|ALM1"
         Dim lsTexto3 As String = "IMP1|x|10|x|x|x|x|x|IMP2|x|4|x|x|x|x|x"
         Dim lonFila As Long = PendienteERP("118", lsTexto2, lsTexto3)
 
         Using loForma As New Form1
             loForma.ObtieneIngresos()
             Assert.Equal(0L, Valor("Select INTEGER_1 From SIST_API Where LONGINT_1 = @p0", lonFila))
-            Assert.Equal("PROV1|ALM1|1", Valor("Select IDOrigen || '|' || Nota2 || '|' || IDTipoIngreso From DocumentoIngreso Where IDDocumentoIngreso = 'ING1'"))
-            Assert.Equal("IMP1 10.0,IMP2 4.0", Valor("Select group_concat(IDProducto || ' ' || CantidadPedida) From DetalleIngreso Where IDDocumentoIngreso = 'ING1'"))
+            Assert.Equal("PROV1|ALM1|1", Valor("Select IDOrigen || '|' || Nota2 || '|' || IDTipoIngreso From DocumentoIngreso Where IDDocumentoIngreso = 'ING''1'"))
+            Assert.Equal("IMP1 10.0,IMP2 4.0", Valor("Select group_concat(IDProducto || ' ' || CantidadPedida) From DetalleIngreso Where IDDocumentoIngreso = 'ING''1'"))
 
             Dim lonRepetida As Long = PendienteERP("118", lsTexto2, lsTexto3)
             loForma.ObtieneIngresos()
             Assert.Equal(3L, Valor("Select INTEGER_1 From SIST_API Where LONGINT_1 = @p0", lonRepetida))
-            Assert.Equal("IngresoImportacion", Valor("Select Proceso From InterfazMBA Where LONGINT_1 = @p0 and IDDocumento = 'ING1'", lonRepetida))
-            Assert.Contains(Lineas(loForma), Function(l) l.EndsWith("ObtieneIngresos: ERROR: DocumentoIngresoImportacion: ERROR: ING1: IDDocumentoIngreso ING1 ya existe"))
+            Assert.Equal("IngresoImportacion", Valor("Select Proceso From InterfazMBA Where LONGINT_1 = @p0 and IDDocumento = 'ING''1'", lonRepetida))
+            Assert.Contains(Lineas(loForma), Function(l) l.EndsWith("ObtieneIngresos: ERROR: DocumentoIngresoImportacion: ERROR: ING'1: IDDocumentoIngreso ING'1 ya existe"))
         End Using
     End Sub
 
