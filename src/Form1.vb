@@ -1177,8 +1177,8 @@ Public Class Form1
 
                             GuardaConsecutivo(lonFolio, lsIDDocumentoMovimientoInterno)
 
-                            lsSQL = "Update Transconjunto Set IDEstadoInterfaz = 4 Where " & IIf(lsIDDocumentoMovimientoInterno = Nothing, "", "IDDocumentoMovimientoInterno = '" & lsIDDocumentoMovimientoInterno & "' and") & "  IDCompania = 101 and IDBodega = 101 and IDTipoTransaccion in(14,15)" & vbCrLf
-                            lsSQL += "Update HistTransconjunto Set IDEstadoInterfaz = 4 Where " & IIf(lsIDDocumentoMovimientoInterno = Nothing, "", "IDDocumentoMovimientoInterno = '" & lsIDDocumentoMovimientoInterno & "' and") & " IDCompania = 101 and IDBodega = 101 and IDTipoTransaccion in(14,15)"
+                            lsSQL = "Update Transconjunto Set IDEstadoInterfaz = 4 Where " & IIf(lsIDDocumentoMovimientoInterno = Nothing, "", "IDDocumentoMovimientoInterno = '" & lsIDDocumentoMovimientoInterno & "' and") & " IDConjunto = '" & lsIDConjunto & "' and IDCompania = 101 and IDBodega = 101 and IDTipoTransaccion in(14,15)" & vbCrLf
+                            lsSQL += "Update HistTransconjunto Set IDEstadoInterfaz = 4 Where " & IIf(lsIDDocumentoMovimientoInterno = Nothing, "", "IDDocumentoMovimientoInterno = '" & lsIDDocumentoMovimientoInterno & "' and") & " IDConjunto = '" & lsIDConjunto & "' and IDCompania = 101 and IDBodega = 101 and IDTipoTransaccion in(14,15)"
 
                             loDB_SQL.afectar(lsSQL)
 

@@ -5,7 +5,7 @@ Public Class InventarioTests
     Private Shared Function ResponderComoERP(idMovimiento As String, respuesta As String) As Threading.Tasks.Task
         Return Threading.Tasks.Task.Run(Sub()
                                             For lonIntento As Integer = 1 To 150
-                                                If Ejecuta("Update SIST_API Set TEXTO5_x = @p0, Resultado_Respuesta = 'RES1' Where CODE_s = '12' and IDConsulta_s Like @p1",
+                                                If Ejecuta("Update SIST_API Set TEXTO5_x = @p0, Resultado_Respuesta = 'RES1' Where CODE_s = '12' and IDConsulta_s Like @p1 and TEXTO3_x Like '%|-|%' and TEXTO5_x = ''",
                                                            respuesta, "S" & idMovimiento & "-%") > 0 Then Exit For
                                                 Threading.Thread.Sleep(100)
                                             Next
@@ -19,8 +19,10 @@ Public Class InventarioTests
     End Sub
 
     <Fact>
-    Public Sub ReportaCambioCalidad_AceptadoPorElERP_EnviaLaEntradaConSuLote()
+    Public Sub ReportaCambioCalidad_AceptadoPorElERP_EnviaLaEntradaConSuLote_YDespuesElOtroConjunto()
         CambioCalidad("DMC1", "CALA")
+        Conjunto("TransConjunto", "CC2-DMC1", 15, "CALA", "LC2", 1, "D", idMovimiento:="DMC1", estado:=1)
+        Conjunto("TransConjunto", "CC2-DMC1", 14, "CALA", "LC2", 1, "C", idMovimiento:="DMC1", estado:=1)
         Dim loERP = ResponderComoERP("DMC1", "SUCCESSFUL")
 
         Using loForma As New Form1
@@ -31,8 +33,17 @@ Public Class InventarioTests
             Dim lsEntrada As String = Valor("Select TEXTO2_x || '#' || TEXTO3_x From SIST_API Where IDConsulta_s Like 'SDMC1-%' and TEXTO3_x Like '%|+|%'")
             Assert.Contains("|SALIDA OTROS|CUA|PRI|SOT||50010010001|||0|;TELTATOR;;;;;;;|TI|02|RES1|||15/12/26|", lsEntrada)
             Assert.Contains("#CALA||LC1;;N/U;2;15/12/26;15/12/26;00/00/00;;;;;;DISPO;;;;;|+||2|", lsEntrada)
-            Assert.Equal("2,2", Valor("Select group_concat(IDEstadoInterfaz) From TransConjunto Where IDDocumentoMovimientoInterno = 'DMC1'"))
+            Assert.Equal("2,2", Valor("Select group_concat(IDEstadoInterfaz) From TransConjunto Where IDConjunto = 'CC-DMC1'"))
             Assert.Contains(Lineas(loForma), Function(l) l.EndsWith("ReportaCambioCalidad: CORRECTO: MBA ha aceptado el cambio de calidad del conjunto CC-DMC1: SUCCESSFUL"))
+
+            ' The other set of the same movement document waits for the next cycle
+            Assert.Equal("1,1", Valor("Select group_concat(IDEstadoInterfaz) From TransConjunto Where IDConjunto = 'CC2-DMC1'"))
+            loERP = ResponderComoERP("DMC1", "SUCCESSFUL")
+            loForma.ReportaCambioCalidad()
+            loERP.Wait()
+
+            Assert.Equal("2,2", Valor("Select group_concat(IDEstadoInterfaz) From TransConjunto Where IDConjunto = 'CC2-DMC1'"))
+            Assert.Contains(Lineas(loForma), Function(l) l.EndsWith("MBA ha aceptado el cambio de calidad del conjunto CC2-DMC1: SUCCESSFUL"))
         End Using
     End Sub
 
