@@ -1445,7 +1445,7 @@ Public Class Form1
                                 lsMovimiento = "-"
                             End If
 
-                            lsEmpresa = IIf(lonIDCompania = 1, "BEAUT", "GBIMP")
+                            lsEmpresa = IIf(lonIDCompania = 101, "TELTATOR", "GBIMP")
 
                             loSucursal = ObtieneSucursalEstadoCalidad(lsIDEstadoCalidad, lsIDProducto)
 
@@ -1514,7 +1514,7 @@ Public Class Form1
                             'Define la división para poner el código de la empresa que reportará el movimiento
                             lsDivision = Nothing
 
-                            If lonIDCompania = 1 Then
+                            If lonIDCompania = 101 Then
 
                                 Dim lsIDDivisionProducto As Integer = 0
 

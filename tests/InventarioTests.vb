@@ -79,9 +79,10 @@ Public Class InventarioTests
             loForma.AjustesInventario(10)
 
             Assert.Contains("|01|ENTRADA POR AJUSTE|PRI|PRI|EAJ||", Valor("Select TEXTO2_x From SIST_API Where IDConsulta_s = 'DMA9'"))
-            Assert.Equal("AJUA||LDMA9;;N/U;5;15/12/26;15/12/26;00/00/00;;;;;;DISPO;;;;;|+||5|0|0|;;;;;;;;|5|5|0|0|0|0|0|0|0", Valor("Select TEXTO3_x From SIST_API Where IDConsulta_s = 'DMA9'"))
+            Assert.Equal("AJUA||LDMA9;;N/U;5;15/12/26;15/12/26;00/00/00;;;;;;DISPO;;;;;|+||5|0|0|;TELTATOR;;;;;;;|5|5|0|0|0|0|0|0|0", Valor("Select TEXTO3_x From SIST_API Where IDConsulta_s = 'DMA9'"))
             Assert.Contains("|01|SALIDA POR AJUSTE|PRI|PRI|SAJ||", Valor("Select TEXTO2_x From SIST_API Where IDConsulta_s = 'DMA10'"))
-            Assert.Equal("AJUA||LDMA10;5;N/U;5|-||5|0|0|;;;;;;;;|5|5|0|0|0|0|0|0|0", Valor("Select TEXTO3_x From SIST_API Where IDConsulta_s = 'DMA10'"))
+            Assert.Equal("AJUA||LDMA10;5;N/U;5|-||5|0|0|;TELTATOR;;;;;;;|5|5|0|0|0|0|0|0|0", Valor("Select TEXTO3_x From SIST_API Where IDConsulta_s = 'DMA10'"))
+            Assert.Equal("TELTATOR,TELTATOR", Valor("Select group_concat(CORP_s) From SIST_API Where IDConsulta_s In ('DMA9', 'DMA10')"))
             Assert.Equal("2,2", Valor("Select group_concat(IDEstadoInterfaz) From TransConjunto Where IDDocumentoMovimientoInterno In ('DMA9', 'DMA10')"))
             Assert.Contains(Lineas(loForma), Function(l) l.EndsWith("AjustesInventario: CORRECTO: AjusteInventario: CA-DMA10"))
         End Using
