@@ -1,7 +1,6 @@
 Public Class Form1
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Control.CheckForIllegalCrossThreadCalls = False
     End Sub
 
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
@@ -12,7 +11,7 @@ Public Class Form1
     End Sub
 
     Private Sub BackgroundWorker1_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
-        Timer1.Stop()
+        Invoke(New MethodInvoker(AddressOf Timer1.Stop))
         ObtieneProductos()
         ObtieneIngresos()
         IngresoExportacion(1)
@@ -1976,7 +1975,13 @@ Public Class Form1
             lsMensajeFuncion = lsMensajeFuncion & funcion & ": "
 
             lsMensajeFuncion += IIf(tipo = True, "CORRECTO", "ERROR") & ": " & mensaje
-            ListBox1.Items.Add(lsMensajeFuncion)
+
+            'Desde el BackgroundWorker, la lista se actualiza en el hilo de la ventana
+            If ListBox1.InvokeRequired Then
+                ListBox1.Invoke(New MethodInvoker(Sub() ListBox1.Items.Add(lsMensajeFuncion)))
+            Else
+                ListBox1.Items.Add(lsMensajeFuncion)
+            End If
         Catch ex As Exception
         End Try
 
