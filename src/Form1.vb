@@ -912,7 +912,9 @@ Public Class Form1
 
                                     Next
 
-                                    lsDetallesTextoX = lsDetallesTextoX.Remove(0, 1)
+                                    If lsDetallesTextoX <> "" Then
+                                        lsDetallesTextoX = lsDetallesTextoX.Remove(0, 1)
+                                    End If
 
                                     lsSQL = "INSERT INTO SIST_API(CODE_s, CORP_s, GROUP_CATEGORY_s, INTEGER_1, TEXTO1_10, TEXTO1_24, TEXTO2_X, TEXTO3_X, NumDoc_s, Origin, Local_Destino, Local_Origen, IDConsulta_s, Opcion_i)" &
                                             "VALUES('22','TELTATOR','API',1,'2','" & My.Settings.IP_MBA & "','" & lsTextoX & "','" & lsDetallesTextoX & "','" & lsIDDocumentoSalida & "','" & loSucursalAlmacen.Sucursal & "','" & loSucursalAlmacen.Sucursal & "','" & loSucursalAlmacen.Sucursal & "','" & "EM" & lsEmbarque & "_2',0)"
