@@ -7,6 +7,7 @@ Public Module ServidorTds
                                               &H3, &H0, &H22, &H0, &H0, &H4, &H0, &H22, &H0, &H1, &HFF,
                                               &HF, &H0, &H7, &HD0, &H0, &H0, &H2, &H0, &H0}
     Private Const TipoEntero As Byte = &H26, TipoFlotante As Byte = &H6D, TipoTexto As Byte = &HE7
+    Private ReadOnly loIntercalacion() As Byte = {9, 4, &HD0, 0, &H34}
 
     Public Sub Inicia(puerto As Integer)
         Dim loEscucha As New TcpListener(IPAddress.Loopback, puerto)
@@ -111,7 +112,9 @@ Public Module ServidorTds
             ' SQL collation (type 7, B_VARBYTE new and old): SqlClient writes it before each string parameter
             w.Write(CByte(&HE3))
             w.Write(CUShort(8))
-            w.Write(New Byte() {7, 5, 9, 4, &HD0, 0, &H34, 0})
+            w.Write(New Byte() {7, 5})
+            w.Write(loIntercalacion)
+            w.Write(CByte(0))
             Hecho(w, 0, 0, 0)
             Return loMemoria.ToArray()
         End Using
@@ -256,7 +259,8 @@ Public Module ServidorTds
             w.Write(CUShort(1))
             w.Write(loTipos(lonC))
             If loTipos(lonC) = TipoTexto Then
-                w.Write(New Byte() {&H40, &H1F, 9, 4, &HD0, 0, &H34})
+                w.Write(CUShort(8000))
+                w.Write(loIntercalacion)
             Else
                 w.Write(CByte(8))
             End If
