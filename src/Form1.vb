@@ -1174,8 +1174,6 @@ Public Class Form1
 
                             loDB_MBA.afectar(lsSQL)
 
-                            Dim lonFolioGuarda As Integer = lonFolio
-
                             GuardaConsecutivo(lonFolio, lsIDDocumentoMovimientoInterno)
 
                             lsSQL = "Update Transconjunto Set IDEstadoInterfaz = 4 Where " & IIf(lsIDDocumentoMovimientoInterno = Nothing, "", "IDDocumentoMovimientoInterno = '" & lsIDDocumentoMovimientoInterno & "' and") & " IDConjunto = '" & lsIDConjunto & "' and IDCompania = 101 and IDBodega = 101 and IDTipoTransaccion in(14,15)" & vbCrLf
